@@ -470,7 +470,7 @@ ExceptionHandler:
 
             lastLineNumber = 6
 
-            SaveSetting(CYSUtil.YSUtil_GetAppTitle, m_section, "ForwardAllEmail", CStr(True))
+            SaveSetting(CYSUtil.YSUtil_GetAppTitle, m_section, "RedirectAllEmail", CStr(True))
             SaveSetting(CYSUtil.YSUtil_GetAppTitle, m_section, "SubjectLineEnabled", "0")
             SaveSetting(CYSUtil.YSUtil_GetAppTitle, m_section, "SubjectLine", "")
             SaveSetting(CYSUtil.YSUtil_GetAppTitle, m_section, "AttachmentNameEnabled", "0")
@@ -480,7 +480,7 @@ ExceptionHandler:
             SaveSetting(CYSUtil.YSUtil_GetAppTitle, m_section, "EmailFromAddressEnabled", "0")
             SaveSetting(CYSUtil.YSUtil_GetAppTitle, m_section, "EmailFromAddress", "")
             SaveSetting(CYSUtil.YSUtil_GetAppTitle, m_section, "IncludeAttachments", CStr(False))
-            SaveSetting(CYSUtil.YSUtil_GetAppTitle, m_section, "SendHighPriority", CStr(False))
+            SaveSetting(CYSUtil.YSUtil_GetAppTitle, m_section, "SendWithHighPriority", CStr(False))
             SaveSetting(CYSUtil.YSUtil_GetAppTitle, m_section, "AlwaysSendInPlainText", CStr(False))
             SaveSetting(CYSUtil.YSUtil_GetAppTitle, m_section, "PromptForEmailAddresses", CStr(0))
             SaveSetting(CYSUtil.YSUtil_GetAppTitle, m_section, "MarkAsRead", CStr(False))
@@ -600,7 +600,7 @@ ExceptionHandler:
 
                 Else
 
-                    replyToDisplayName = GetSetting(CYSUtil.YSUtil_GetAppTitle, m_section, "RedirectToEmailDisplayName")
+                    replyToDisplayName = GetSetting(CYSUtil.YSUtil_GetAppTitle, m_section, "RedirectToDisplayName")
                     replyToSMTPAddress = GetSetting(CYSUtil.YSUtil_GetAppTitle, m_section, "RedirectToEmailAddress")
 
                 End If
@@ -1979,9 +1979,10 @@ ExceptionHandler:
         '-----------------------
 
         lastLineNumber = 16
-        ' The False argument keeps the item's original format. Chunking and truncation below then
-        ' cut whatever body this produces, HTML markup included.
-        Call CopyEmailBody(mailMessage, olSafeNewItem, False) 'use original format
+        ' forcePlainTextWanted (AlwaysSendInPlainText) chooses plain text over the item's original
+        ' format. Chunking and truncation below then cut whatever body this produces, HTML markup
+        ' included.
+        Call CopyEmailBody(mailMessage, olSafeNewItem, forcePlainTextWanted)
 
         lastLineNumber = 18
         mailMessage.Subject = olSafeNewItem.Subject
@@ -2342,10 +2343,15 @@ ExceptionHandler:
         Me.WriteToLog("RedirectIt", "Redirected email sent")
         numberOfSuccessfulSends = 1
 
+        If markAsReadWanted Then
+            unsafeMailItem.UnRead = False
+            unsafeMailItem.Save()
+        End If
+
         lastLineNumber = 102
 
         If saveInSentItems Then
-
+            unsafeMailItem.Copy.Move(m_engine.olApp.GetNamespace("MAPI").GetDefaultFolder(OlDefaultFolders.olFolderSentMail))
         End If
 
         lastLineNumber = 104

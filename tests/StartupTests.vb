@@ -1,15 +1,15 @@
 Public Class StartupTests
+    Inherits Host
 
     <Fact>
     Public Sub LoadsByProgIdAndStartsOnTheEngine()
-        Dim host As New Host
-        Assert.Equal("37", host.AddIn.Key)
-        Assert.Equal("EmailRedirect", host.AddIn.RegistryName)
-        Assert.Equal("Mobile Email Redirect", host.AddIn.FriendlyName)
-        Assert.Equal("", host.AddIn.User)
-        Assert.Equal("1.0.0.0", host.AddIn.Version)
-        Assert.Equal("37", Host.Setting("AddInId"))
-        Assert.Equal(1, host.AddIn.YSStartup(host.Engine))
+        Assert.Equal("37", AddIn.Key)
+        Assert.Equal("EmailRedirect", AddIn.RegistryName)
+        Assert.Equal("Mobile Email Redirect", AddIn.FriendlyName)
+        Assert.Equal("", AddIn.User)
+        Assert.Equal("1.0.0.0", AddIn.Version)
+        Assert.Equal("37", Setting("AddInId"))
+        Assert.Equal(1, AddIn.YSStartup(Engine))
     End Sub
 
 End Class
