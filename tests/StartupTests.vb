@@ -12,4 +12,12 @@ Public Class StartupTests
         Assert.Equal(1, AddIn.YSStartup(Engine))
     End Sub
 
+    <Fact>
+    Public Sub ShutdownLogsThatItStops()
+        Dim log As String = IO.Path.Combine(ElnetoShared.CYSUtil.YSUtil_GetAppDataFolder, "Log.txt")
+        IO.File.Delete(log)
+        AddIn.YSShutdown()
+        Assert.EndsWith(" EmailRedirect Shutdown: EmailRedirect is stopping" & vbCrLf, IO.File.ReadAllText(log))
+    End Sub
+
 End Class
