@@ -107,7 +107,7 @@ Namespace Microsoft.Office.Interop.Outlook
             Return m_folders.Values.FirstOrDefault(Function(f) f.EntryID = entryId AndAlso (storeId = "" OrElse f.StoreID = storeId))
         End Function
 
-        Public Function GetItemFromID(entryId As String, Optional storeId As String = "") As MailItem
+        Public Function GetItemFromID(entryId As String) As MailItem
             For Each folder In m_folders.Values
                 For i = 1 To folder.Items.Count
                     If folder.Items(i).EntryID = entryId Then Return folder.Items(i)
