@@ -2360,6 +2360,9 @@ ExceptionHandler:
 
         'SECTION TO CLEAN UP...
 
+        ' Disposing the attachments closes the saved attachment files, so the next redirect can
+        ' save over them.
+        mailMessage.Attachments.Dispose()
         mailMessage = Nothing
         mailClient = Nothing
 

@@ -93,7 +93,8 @@ Namespace Microsoft.Office.Interop.Outlook
 
         Public Sub New(user As Recipient)
             CurrentUser = user
-            Dim storeId As String = Guid.NewGuid.ToString("N")
+            ' Store and folder IDs stay the same from one run to the next, as Outlook's do.
+            Dim storeId As String = user.Address
             m_folders(OlDefaultFolders.olFolderInbox) = New MAPIFolder("Inbox", storeId)
             m_folders(OlDefaultFolders.olFolderSentMail) = New MAPIFolder("Sent Items", storeId)
             m_folders(OlDefaultFolders.olFolderDeletedItems) = New MAPIFolder("Deleted Items", storeId)
@@ -103,8 +104,8 @@ Namespace Microsoft.Office.Interop.Outlook
             Return m_folders(folderType)
         End Function
 
-        Public Function GetFolderFromID(entryId As String, Optional storeId As String = "") As MAPIFolder
-            Return m_folders.Values.FirstOrDefault(Function(f) f.EntryID = entryId AndAlso (storeId = "" OrElse f.StoreID = storeId))
+        Public Function GetFolderFromID(entryId As String, storeId As String) As MAPIFolder
+            Return m_folders.Values.FirstOrDefault(Function(f) f.EntryID = entryId AndAlso f.StoreID = storeId)
         End Function
 
         Public Function GetItemFromID(entryId As String) As MailItem
@@ -119,13 +120,14 @@ Namespace Microsoft.Office.Interop.Outlook
 
     Public Class MAPIFolder
         Public ReadOnly Name As String
-        Public ReadOnly EntryID As String = Guid.NewGuid.ToString("N")
+        Public ReadOnly EntryID As String
         Public ReadOnly StoreID As String
         Public ReadOnly Items As New Items
 
         Public Sub New(name As String, storeId As String)
             Me.Name = name
             Me.StoreID = storeId
+            EntryID = storeId & "/" & name
             Items.Folder = Me
         End Sub
     End Class
