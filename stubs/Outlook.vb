@@ -80,7 +80,7 @@ Namespace Microsoft.Office.Interop.Outlook
             Return Session
         End Function
 
-        Public Function CreateItem(Optional itemType As Integer = 0) As MailItem
+        Public Function CreateItem() As MailItem
             Return New MailItem With {.Session = Session}
         End Function
     End Class
@@ -209,9 +209,9 @@ Namespace Microsoft.Office.Interop.Outlook
         Public ReadOnly DisplayName As String
         Private ReadOnly m_data As Byte()
 
-        Public Sub New(fileName As String, data As Byte(), Optional displayName As String = Nothing)
+        Public Sub New(fileName As String, data As Byte())
             Me.FileName = fileName
-            Me.DisplayName = If(displayName, fileName)
+            DisplayName = fileName
             m_data = data
         End Sub
 
