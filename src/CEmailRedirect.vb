@@ -731,8 +731,8 @@ ExceptionHandler:
                 'Correct and we are done
                 rtnAns = True
             ElseIf Hour(currentTime) = startingAtHour Then
-                'See if correct in minutes
-                If Minute(currentTime) >= startingAtMinute Then
+                'See if correct in minutes, and before the end minute when the window ends in this hour
+                If Minute(currentTime) >= startingAtMinute And (Hour(currentTime) < endingAtHour Or Minute(currentTime) < endingAtMinute) Then
                     'Correct and we are done
                     rtnAns = True
                 End If
@@ -768,9 +768,9 @@ ExceptionHandler:
         Dim notendTime0Hour, notendTime0Minute, notendTime1Hour, notendTime1Minute As Integer
 
         ' itsOK starts True. When no send window is enabled, every time passes on to the
-        ' never-send checks. Windows 2 to 4 are read only when an earlier window was enabled and
-        ' missed, because each one is gated on itsOK being False. So the enabled send windows
-        ' combine as an OR, and the first match stops the search.
+        ' never-send checks. Windows 2 to 4 are read when an earlier window was enabled and
+        ' missed, or when no earlier window is enabled. So the enabled send windows combine as an
+        ' OR, and the first match stops the search.
         itsOK = True
 
         between1Wanted = _
@@ -794,7 +794,7 @@ ExceptionHandler:
         'Determine if time is correct since we have another time block we want to check.
         between2Wanted = _
         CInt(GetSetting(CYSUtil.YSUtil_GetAppTitle, m_section, "OnlySendBetween2", "0"))
-        If (between2Wanted <> 0) And (itsOK = False) Then
+        If (between2Wanted <> 0) And (itsOK = False Or between1Wanted = 0) Then
             startTime2Hour = _
             CInt(GetSetting(CYSUtil.YSUtil_GetAppTitle, m_section, "OnlySendStartingAt2Hour", "0"))
             startTime2Minute = _
@@ -811,7 +811,7 @@ ExceptionHandler:
 
         between3Wanted = _
         CInt(GetSetting(CYSUtil.YSUtil_GetAppTitle, m_section, "OnlySendBetween3", "0"))
-        If (between3Wanted <> 0) And (itsOK = False) Then
+        If (between3Wanted <> 0) And (itsOK = False Or (between1Wanted = 0 And between2Wanted = 0)) Then
             startTime3Hour = _
             CInt(GetSetting(CYSUtil.YSUtil_GetAppTitle, m_section, "OnlySendStartingAt3Hour", "0"))
             startTime3Minute = _
@@ -828,7 +828,7 @@ ExceptionHandler:
 
         between4Wanted = _
         CInt(GetSetting(CYSUtil.YSUtil_GetAppTitle, m_section, "OnlySendBetween4", "0"))
-        If (between4Wanted <> 0) And (itsOK = False) Then
+        If (between4Wanted <> 0) And (itsOK = False Or (between1Wanted = 0 And between2Wanted = 0 And between3Wanted = 0)) Then
             startTime4Hour = _
             CInt(GetSetting(CYSUtil.YSUtil_GetAppTitle, m_section, "OnlySendStartingAt4Hour", "0"))
             startTime4Minute = _
@@ -1958,6 +1958,8 @@ ExceptionHandler:
 
         lastLineNumber = 13
         mailClient.Port = smtpPortNumber
+        ' With an SMTP account the login and the mail go over an encrypted (STARTTLS) connection.
+        mailClient.EnableSsl = (smtpAccount <> "")
 
         'LANGUAGE TRANSLATION IF WANTED
         '------------------------
@@ -2248,10 +2250,10 @@ ExceptionHandler:
             Else
 
                 'Something wrong in Initialization so just use basic send routine.
-                mailMessage.Body = ""
-                ' Without a positive chunk size, the body is cleared and the loop makes a single
-                ' pass.
-                chunkCounter = 1
+                shrunkenBody = mailMessage.Body
+                ' Without a positive chunk size no chunk is sent: the whole body stays for the
+                ' final send below.
+                chunkCounter = 0
 
             End If
 
@@ -2360,11 +2362,7 @@ ExceptionHandler:
 
         'SECTION TO CLEAN UP...
 
-        ' Disposing the attachments closes the saved attachment files, so the next redirect can
-        ' save over them.
-        mailMessage.Attachments.Dispose()
-        mailMessage = Nothing
-        mailClient = Nothing
+        Call ReleaseMail(mailMessage, mailClient)
 
         System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.Default
 
@@ -2372,8 +2370,10 @@ ExceptionHandler:
 
 ExceptionHandler:
 
-        ' The wait cursor is reset on the error path as well as on the normal path.
+        ' The wait cursor is reset and the mail released on the error path as well as on the
+        ' normal path.
         System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.Default
+        Call ReleaseMail(mailMessage, mailClient)
 
         CYSUtil.YSUtil_MsgBox(
                     "Error occurred at line " & lastLineNumber & _
@@ -2386,5 +2386,24 @@ ExceptionHandler:
 
 
     End Function
+    ''' <summary>
+    ''' Closes and deletes the attachment files saved for the message, so the next redirect can
+    ''' save over them, then disposes the message and the client.
+    ''' </summary>
+    Private Sub ReleaseMail(ByRef mailMessage As System.Net.Mail.MailMessage, ByRef mailClient As System.Net.Mail.SmtpClient)
+        If mailMessage IsNot Nothing Then
+            For Each mailAttachment As System.Net.Mail.Attachment In mailMessage.Attachments
+                Dim savedFile As String = CType(mailAttachment.ContentStream, System.IO.FileStream).Name
+                mailAttachment.Dispose()
+                System.IO.File.Delete(savedFile)
+            Next
+            mailMessage.Dispose()
+            mailMessage = Nothing
+        End If
+        If mailClient IsNot Nothing Then
+            mailClient.Dispose()
+            mailClient = Nothing
+        End If
+    End Sub
 
 End Class

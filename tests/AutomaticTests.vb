@@ -41,6 +41,8 @@ Public Class AutomaticTests
     <Fact>
     Public Sub SendWindowsHoldMissOrAreVetoed()
         Dim hour As Integer = Now.Hour
+        SetWindow("OnlySend", 2, hour + 1, hour + 2)
+        Arrive(NewMail("Missed"))
         SetWindow("OnlySend", 1, hour + 1, hour + 2)
         Arrive(NewMail("Missed"))
         SetWindow("OnlySend", 2, hour, hour + 1)

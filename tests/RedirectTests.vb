@@ -110,7 +110,7 @@ Public Class RedirectTests
         Assert.Equal("noerror", AddIn.YSSendMessage("Refresh"))
         Save("SMTPUserName", "ann")
         ClickExplorerButton(NewMail("Login"))
-        Assert.Equal({"ann:secret-42"}, Sink.Logins)
+        Assert.Equal({"ann:secret-42 (TLS)"}, Sink.Logins)
     End Sub
 
 End Class
