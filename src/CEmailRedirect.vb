@@ -126,9 +126,9 @@ ExceptionHandler:
         Dim log As CLog
         ' The Redemption utilities are cleaned up before the shutdown entry is logged and the
         ' engine reference is dropped.
-        Dim theMail As Redemption.MAPIUtils = CreateObject("SSOutlook.SSMAPIUtils")
-        theMail.Cleanup()
-        theMail = Nothing
+        Dim mapiUtils As Redemption.MAPIUtils = CreateObject("SSOutlook.SSMAPIUtils")
+        mapiUtils.Cleanup()
+        mapiUtils = Nothing
 
         log = New CLog
         log.SaveMessage(m_section, "Shutdown", "EmailRedirect is stopping")
@@ -162,7 +162,7 @@ ExceptionHandler:
         ' "SetSMTPPassword" stores everything after the prefix, for example "SetSMTPPasswordxyz"
         ' stores "xyz". Any other message returns "noerror". PrepareToRedirectIt passes this
         ' stored value to CEncryption.Decrypt.
-        If Left(theMessage, Len("GetUserPassword")) = "GetSMTPPassword" Then
+        If Left(theMessage, Len("GetSMTPPassword")) = "GetSMTPPassword" Then
 
             YSSendMessage = GetSetting(CYSUtil.YSUtil_GetAppTitle, m_section, "SMTPPassword")
 
@@ -458,7 +458,7 @@ ExceptionHandler:
         Dim folderCount As Integer
 
         folderCount = _
-            CInt(GetSetting(CYsUtil.YSUtil_GetAppTitle, m_section, "FolderCount", "-1"))
+            CInt(GetSetting(CYSUtil.YSUtil_GetAppTitle, m_section, "FolderCount", "-1"))
 
         lastLineNumber = 4
 
@@ -582,7 +582,7 @@ ExceptionHandler:
             cancelled = False
 
             Dim promptWanted As Integer
-            Dim smtpStripIt As String
+            Dim smtpUserName As String
 
             ' For an unsent item, the configured redirect address becomes Reply-To, and also From
             ' when the proxy is on. For a sent or received item, the original sender becomes
@@ -645,7 +645,7 @@ ExceptionHandler:
                 markAsReadWanted = CBool(GetSetting(CYSUtil.YSUtil_GetAppTitle, m_section, "MarkAsRead", CStr(False)))
                 saveInSentItemsWanted = CBool(GetSetting(CYSUtil.YSUtil_GetAppTitle, m_section, "SaveInSentItems", CStr(False)))
 
-                smtpStripIt = GetSetting(CYSUtil.YSUtil_GetAppTitle, m_section, "SMTPUserName", "")
+                smtpUserName = GetSetting(CYSUtil.YSUtil_GetAppTitle, m_section, "SMTPUserName", "")
                 Dim encryption As CEncryption = New CEncryption
                 Dim encryptedPassword As String
                 Dim smtpPassword As String
@@ -667,7 +667,7 @@ ExceptionHandler:
                 lastLineNumber = 16
 
                 replyResult = Me.RedirectIt(unsafeMailItem, replyToSMTPAddress, replyToDisplayName, _
-                    smtpServer, smtpStripIt, smtpPassword, smtpPort, _
+                    smtpServer, smtpUserName, smtpPassword, smtpPort, _
                     userToSMTPAddress, userToDisplayName, usingProxy, plainTextWanted, highImportanceWanted, _
                     markAsReadWanted, attachmentsWanted, saveInSentItemsWanted)
 
@@ -1089,13 +1089,13 @@ ExceptionHandler:
         Dim olAddSel As Redemption.SafeRecipient
         Dim theAddBook As Object
         Dim olRecips As Redemption.SafeRecipients
-        Dim motorUnit As Redemption.MAPIUtils
+        Dim mapiUtils As Redemption.MAPIUtils
         Dim ctr As Integer
         DisplayAddressBook = True 'cancelled = true
 
-        motorUnit = CreateObject("SSOutlook.SSMAPIUtils")
+        mapiUtils = CreateObject("SSOutlook.SSMAPIUtils")
 
-        olRecips = motorUnit.AddressBook(, "Select 'To' Addresses", , , 1, "Redirect To")
+        olRecips = mapiUtils.AddressBook(, "Select 'To' Addresses", , , 1, "Redirect To")
 
         If Not (olRecips Is Nothing) Then
             For ctr = 1 To olRecips.Count
@@ -1127,8 +1127,8 @@ ExceptionHandler:
 
 
 
-        motorUnit.Cleanup()
-        motorUnit = Nothing
+        mapiUtils.Cleanup()
+        mapiUtils = Nothing
 
     End Function
 
@@ -1365,11 +1365,11 @@ ExceptionHandler:
                         ' Redemption. Other types use recip.Address as it stands.
                         If anEntry.Type = "EX" Then
 
-                            Dim motorUnit As Object
+                            Dim mapiUtils As Object
 
                             lastLineNumber = 10
-                            motorUnit = CreateObject("SSOutlook.SSMAPIUtils")
-                            aSafeRecip = motorUnit.GetAddressEntryFromID(anEntry.ID)
+                            mapiUtils = CreateObject("SSOutlook.SSMAPIUtils")
+                            aSafeRecip = mapiUtils.GetAddressEntryFromID(anEntry.ID)
 
                             If Not (aSafeRecip Is Nothing) Then
 
@@ -1380,7 +1380,7 @@ ExceptionHandler:
                             End If
 
                             aSafeRecip = Nothing
-                            motorUnit = Nothing
+                            mapiUtils = Nothing
 
                         Else
                             lastLineNumber = 12
