@@ -440,7 +440,7 @@ ExceptionHandler:
 
     Private Sub WriteToLog(ByRef functionName As String, ByRef msg As String)
 
-        m_engine.WriteToLog(CObj(Me), functionName, msg)
+        m_engine.WriteToLog(Me, functionName, msg)
 
     End Sub
 
@@ -490,7 +490,6 @@ ExceptionHandler:
             Dim olApp As Outlook.Application
             Dim olFolder As Outlook.MAPIFolder
             Dim olNamesp As Outlook.NameSpace
-            Dim extMapi As CExtendedMAPIProperties
 
             lastLineNumber = 8
             olApp = m_engine.olApp
@@ -513,14 +512,11 @@ ExceptionHandler:
             olNamesp = Nothing
             olApp = Nothing
 
-            lastLineNumber = 14
-            extMapi = New CExtendedMAPIProperties
             lastLineNumber = 16
             ' The current user's name and address are stored as SelfRemovalNames, the same key
             ' that InitializeSelfRemovalNames reads.
             selfRemovalNames = Me.GetCurrentUser(m_engine.olApp)
             SaveSetting(CYSUtil.YSUtil_GetAppTitle, m_section, "SelfRemovalNames", selfRemovalNames)
-            extMapi = Nothing
 
         End If
 
@@ -1281,7 +1277,6 @@ ExceptionHandler:
     ''' </summary>
     Private Function InitializeSelfRemovalNames() As CKeywords
 
-        Dim extMapi As CExtendedMAPIProperties
         Dim selfRemovalNames As CKeywords
         Dim selfRemovalNamesList As String
 
@@ -1291,11 +1286,8 @@ ExceptionHandler:
 
         If selfRemovalNamesList = "None" Then
 
-            extMapi = New CExtendedMAPIProperties
-
             selfRemovalNamesList = GetCurrentUser(m_engine.olApp)
             SaveSetting(CYSUtil.YSUtil_GetAppTitle, m_section, "SelfRemovalNames", selfRemovalNamesList)
-            extMapi = Nothing
 
         End If
 
@@ -1634,7 +1626,7 @@ ExceptionHandler:
             theShrinker.TakeOutOriginalMessage = True
             theShrinker.OriginalMessageMarker = _
             GetSetting(CYSUtil.YSUtil_GetAppTitle, m_section, "OriginalMessageMarker", _
-            CStr("----- Original Message -----"))
+            "----- Original Message -----")
         End If
 
         'Check to see if they want to pad out the body to some minimum size
@@ -2118,11 +2110,11 @@ ExceptionHandler:
             ' in string format.
             '------------------------------------------------------------------
             'Remove keyboard artifact at end of string if it exists so we can properly save size limited string in registry.
-            If CStr(Right(userToAddress, 1)) = ";" Then
+            If Right(userToAddress, 1) = ";" Then
                 userToAddress = Left(userToAddress, Len(userToAddress) - 1)
             End If
             'Strip off the last delimiter for the names list if there is one.
-            If CStr(Right(userToDisplayName, 1)) = ";" Then
+            If Right(userToDisplayName, 1) = ";" Then
                 userToDisplayName = Left(userToDisplayName, Len(userToDisplayName) - 1)
             End If
 
@@ -2270,7 +2262,7 @@ ExceptionHandler:
             Next i
 
             'determine if there are any leftover characters
-            startingLoc = CInt((chunkCounter * maxChunkSize) + 1)
+            startingLoc = (chunkCounter * maxChunkSize) + 1
             ' The remainder stays in the body for the final send below. With 2500 and 1024 it
             ' starts at 2049 and holds 452 characters. When the length is an exact multiple of the
             ' chunk size, the remainder is empty and the final send still goes out with an empty
@@ -2393,9 +2385,9 @@ ExceptionHandler:
     Private Sub ReleaseMail(ByRef mailMessage As System.Net.Mail.MailMessage, ByRef mailClient As System.Net.Mail.SmtpClient)
         If mailMessage IsNot Nothing Then
             For Each mailAttachment As System.Net.Mail.Attachment In mailMessage.Attachments
-                Dim savedFile As String = CType(mailAttachment.ContentStream, System.IO.FileStream).Name
+                Dim savedFile As String = CType(mailAttachment.ContentStream, FileStream).Name
                 mailAttachment.Dispose()
-                System.IO.File.Delete(savedFile)
+                File.Delete(savedFile)
             Next
             mailMessage.Dispose()
             mailMessage = Nothing
