@@ -109,7 +109,7 @@ Public Class CEmailRedirect
 ExceptionHandler:
 
         Call CYSUtil.YSUtil_MsgBox(
-            "Error occurred.  Reason: " & Err.Description, 0, "EmailRedirect.Startup")
+            "Error occurred.  Reason: " & Err.Description, MsgBoxStyle.OkOnly, "EmailRedirect.Startup")
         Err.Clear()
 
     End Function
@@ -1066,7 +1066,7 @@ ExceptionHandler:
 
 ExceptionHandler:
         Call CYSUtil.YSUtil_MsgBox(
-            "Error occurred at line " & lastLineNumber & "; Reason: " & Err.Description, 0, "EmailRedirect.NewMailArrived")
+            "Error occurred at line " & lastLineNumber & "; Reason: " & Err.Description, MsgBoxStyle.OkOnly, "EmailRedirect.NewMailArrived")
         Err.Clear()
         Exit Function
 
@@ -1412,7 +1412,7 @@ ExceptionHandler:
 ExceptionHandler:
 
         Call CYSUtil.YSUtil_MsgBox(
-            "Error occurred at line " & lastLineNumber & ".  Reason: " & Err.Description, 0, "EmailRedirect.IsMe")
+            "Error occurred at line " & lastLineNumber & ".  Reason: " & Err.Description, MsgBoxStyle.OkOnly, "EmailRedirect.IsMe")
 
     End Function
 
@@ -1558,7 +1558,7 @@ ExceptionHandler:
 
         Call CYSUtil.YSUtil_MsgBox(
                     "Error occurred retrieving current user name." & _
-                    "  LastLineNumber: " & lastLineNumber & "; Reason: " & Err.Description & vbCrLf & "Continuing...", 0, "EmailRedirect.GetCurrentUser")
+                    "  LastLineNumber: " & lastLineNumber & "; Reason: " & Err.Description & vbCrLf & "Continuing...", MsgBoxStyle.OkOnly, "EmailRedirect.GetCurrentUser")
 
     End Function
 
@@ -1856,7 +1856,7 @@ ExceptionHandler:
             If olSafeCurrentUser.Type = "EX" Then
 
                 lastLineNumber = 6
-                username = olSafeCurrentUser.Fields(&H39FE001E)
+                username = olSafeCurrentUser.Fields(CExtendedMAPIProperties.PR_SMTP_ADDRESS)
 
             Else
 
@@ -1874,7 +1874,7 @@ ExceptionHandler:
 
         Call CYSUtil.YSUtil_MsgBox(
                 "Error occurred retrieving current user name." & _
-                "  LastLineNumber: " & lastLineNumber & "; Reason: " & Err.Description & vbCrLf & "Continuing...", 0, "EmailRedirect.GetCurrentUserSMTPAddress")
+                "  LastLineNumber: " & lastLineNumber & "; Reason: " & Err.Description & vbCrLf & "Continuing...", MsgBoxStyle.OkOnly, "EmailRedirect.GetCurrentUserSMTPAddress")
         olSafeCurrentUser = Nothing
 
     End Function
@@ -2369,7 +2369,7 @@ ExceptionHandler:
 
         CYSUtil.YSUtil_MsgBox(
                     "Error occurred at line " & lastLineNumber & _
-                "; Reason: " & Err.Description, 0, "EmailRedirect.RedirectIt")
+                "; Reason: " & Err.Description, MsgBoxStyle.OkOnly, "EmailRedirect.RedirectIt")
 
         Err.Clear()
 

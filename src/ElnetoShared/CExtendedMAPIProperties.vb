@@ -5,7 +5,7 @@ Namespace Global.ElnetoShared
     ''' <summary>Addresses read from MAPI properties through Redemption.</summary>
     Public Class CExtendedMAPIProperties
 
-        Private Const PR_SMTP_ADDRESS As Integer = &H39FE001E
+        Public Const PR_SMTP_ADDRESS As Integer = &H39FE001E
 
         ''' <summary>The SMTP address of an address entry; an Exchange entry's is its PR_SMTP_ADDRESS.</summary>
         Public Function GetSMTPAddress(ByVal entry As Object) As String
